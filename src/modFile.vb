@@ -432,7 +432,7 @@ ErrEnd:
         Dim TmpVBLFIndex As Int64
         Dim ret As Boolean
 
-        TmpVBLFIndex = InStr(pStartIndex, pStrRsrc, vbLf)
+        TmpVBLFIndex = InStr(CInt(pStartIndex), pStrRsrc, vbLf)
 
         pBackGetSize = TmpVBLFIndex - pStartIndex + 1
 
