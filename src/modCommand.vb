@@ -1118,7 +1118,7 @@ Exit_Function:
 
         txAry(0) = &H2S
         txAry(1) = &H0S
-        txAry(2) = &H22S
+        txAry(2) = &H24S
         txAry(3) = &H3S
         Select Case Target
             Case 4 '&HAS  'DP-P01DNxxAL
@@ -1427,7 +1427,7 @@ Exit_Function:
 
         txAry(0) = &H2S
         txAry(1) = &H0S
-        txAry(2) = &H2S
+        txAry(2) = &H5S
         txAry(3) = &H5S
         txAry(4) = &H1S
 

@@ -13,7 +13,9 @@ Module modPort
 
     ''' <summary>
     ''' Opens FrmMain.SerialPort1 on strSelectComPort. strSettings is "baud,parity,data,stop" as in
-    ''' ParityNONE; nThreshold is the received-bytes threshold. False when the port can't be opened.
+    ''' ParityNONE; nThreshold is the received-bytes threshold, 1 at every call. FrmMain's receive
+    ''' timer takes each byte as it comes, which is that threshold: Mono has no DataReceived event
+    ''' and throws on setting ReceivedBytesThreshold. False when the port can't be opened.
     ''' </summary>
     Public Function PortOpen(ByVal strSettings As String, ByVal nThreshold As Integer) As Boolean
         Dim astrSet() As String
@@ -32,7 +34,6 @@ Module modPort
             End Select
             .DataBits = CInt(astrSet(2))
             .StopBits = CInt(astrSet(3))
-            .ReceivedBytesThreshold = nThreshold
             .Open()
         End With
         PortOpen = True
