@@ -46,9 +46,7 @@ Module Receiver
         End If
 
         Dim plans As String = If(opts.ContainsKey("--plans"), opts("--plans"), "101,97,98,99")
-        For i As Integer = 0 To Eeprom.Length - 1
-            Eeprom(i) = &HFF
-        Next
+        Fill(Eeprom, &HFF)
         Dim nums() As String = plans.Split(","c)
         Eeprom(&H200) = CByte(nums.Length - 1)
         For i As Integer = 0 To nums.Length - 1
