@@ -135,7 +135,7 @@ Module Receiver
         Dim group As Integer = If(frame.Length > 0, frame(0), -1)
         Dim cmd As Integer = If(frame.Length > 1, frame(1), -1)
         Dim addr16 As Integer = If(frame.Length > 3, frame(2) * 256 + frame(3), 0)
-        Dim addr24 As Integer = If(frame.Length > 4, (frame(2) << 16) + frame(3) * 256 + frame(4), 0)
+        Dim addr24 As Integer = If(frame.Length > 4, (CInt(frame(2)) << 16) + frame(3) * 256 + frame(4), 0)
 
         If CpuBlank AndAlso group <> 5 Then
             Console.WriteLine("no answer: main CPU firmware missing")
