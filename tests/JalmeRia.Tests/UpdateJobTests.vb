@@ -46,6 +46,8 @@ Public Class UpdateJobTests
         Using unit As New StandIn()
             Assert.Equal({UPDATED}, PressWrite())
             AssertHoldsTheImages(unit)
+            ' The old main CPU firmware (zeros) is erased page by page up to 01DF00, past the two pages the image fills.
+            Assert.True(unit.Memory("cpu").Skip(&H200).Take(480 * &H100 - &H200).All(Function(b) b = &HFF))
         End Using
     End Sub
 
