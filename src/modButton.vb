@@ -22,7 +22,6 @@ Module modButton
         Dim nErr As Short = 0
         Dim strCom As String = ""
         Dim strRet As String = ""
-        Dim strTmp As String = ""
         Dim anRet(0) As Integer
         Dim bComm As Boolean
         Dim tgtType As Short
@@ -36,7 +35,7 @@ Module modButton
         Call InitDefaultTarget()
         Call ControlVisibleButton(False, False)
         Call ControlVisibleProgressBar(True)
-        Call ControlBarStyleProgressBar(3)
+        Call ControlBarStyleProgressBar(STYLE_MARQUEE)
         Call PutProgressBarMsg("Now connecting...")
         ''''''''''''''''''   Connect to the target   '''''''''''''''''''''''''''''''''
         tgtType = TmpTarget
@@ -47,17 +46,17 @@ Module modButton
         If bComm = True Then
             TargetType = tgtType
         Else
-            nErr = 100
+            nErr = MSG_ERR_CONNECT
             GoTo Btn_Write_Job_Err
         End If
         ''''''''''''''''''  check boot mode   ''''''''''''''''''''''''''''''''''''
-        Call ControlBarStyleProgressBar(1)
+        Call ControlBarStyleProgressBar(STYLE_BLOCKS)
         If GetDestination(strCom, anRet) = True Then
             If CheckDestination(strCom, anRet, strRet) = True Then
                 strSelectDestination = strRet
             Else
                 strSelectDestination = "Nothing"
-                nErr = 101
+                nErr = MSG_ERR_DESTINATION
                 GoTo Btn_Write_Job_Err
             End If
         Else
@@ -65,7 +64,7 @@ Module modButton
             ' second read failure ends with 102.
             Call PortClose()
             If ReWrite_MainCPU(TargetType) = False Then
-                nErr = 102
+                nErr = MSG_ERR_UPDATE
                 GoTo Btn_Write_Job_Err
             End If
             If GetDestination(strCom, anRet) = True Then
@@ -73,11 +72,11 @@ Module modButton
                     strSelectDestination = strRet
                 Else
                     strSelectDestination = "Nothing"
-                    nErr = 101
+                    nErr = MSG_ERR_DESTINATION
                     GoTo Btn_Write_Job_Err
                 End If
             Else
-                nErr = 102
+                nErr = MSG_ERR_UPDATE
                 GoTo Btn_Write_Job_Err
             End If
 
@@ -90,23 +89,23 @@ Module modButton
         ' then reset. The first failure skips the rest and reports 102, replacing any code the
         ' step set.
         If SubWriteChannelPlan(TargetType, nErr, strSelectDestination) = False Then
-            nErr = 102
+            nErr = MSG_ERR_UPDATE
         ElseIf SubWriteMainCPU(TargetType, nErr) = False Then
-            nErr = 102
+            nErr = MSG_ERR_UPDATE
         Else
             Select Case TargetType
                 ' Only these targets get the FPGA write. Other targets go straight to the remote
                 ' CPU.
-                Case TGT_INTERSTELLA, TGT_FC_L2S_P01C, TGT_INTERSTELLA2, TGT_and_keypansys, TGT_fmww, TGT_fmrlc
+                Case TARGET_DWT_B01, TARGET_ZALMENEX_S01D, TARGET_DWT_P01, TARGET_ZALMENEX_S02D, TARGET_ZALMENEX_S02DN, TARGET_ZALMENEX_P01DN
                     If SubWriteFPGA(nErr, TargetType) = False Then
-                        nErr = 102
+                        nErr = MSG_ERR_UPDATE
                         GoTo Btn_Write_Job_Err
                     End If
             End Select
             If SubWriteRmCPU(TargetType, nErr) = False Then
-                nErr = 102
+                nErr = MSG_ERR_UPDATE
             ElseIf SubResetMainCPU(nErr) = False Then
-                nErr = 102
+                nErr = MSG_ERR_UPDATE
             Else
                 Call ControlVisibleProgressBar(False)
                 Call SetProgressBarValue(0)
@@ -114,28 +113,28 @@ Module modButton
                 Call PutProgressBarMsg("")
                 ' A target with no Case here finishes without a completion message.
                 Select Case TargetType
-                    Case TGT_INTERSTELLA
-                        Call SubMsg(110, "")
-                    Case TGT_FC_L2S_P01C
-                        Call SubMsg(111, "")
-                    Case TGT_INTERSTELLA2
-                        Call SubMsg(112, "")
-                    Case TGT_M30A
-                        Call SubMsg(113, "")
-                    Case TGT_eneloop
-                        Call SubMsg(114, "")
-                    Case TGT_STC2B
-                        Call SubMsg(115, "")
-                    Case TGT_and_keypansys
-                        Call SubMsg(116, "")
-                    Case TGT_kejihan
-                        Call SubMsg(117, "")
-                    Case TGT_fmww
-                        Call SubMsg(120, "")
-                    Case TGT_fmrlc
-                        Call SubMsg(121, "")
-                    Case TGT_650Hz
-                        Call SubMsg(122, "")
+                    Case TARGET_DWT_B01
+                        Call SubMsg(MSG_COMPLETE_DWT_B01, "")
+                    Case TARGET_ZALMENEX_S01D
+                        Call SubMsg(MSG_COMPLETE_ZALMENEX_S01D, "")
+                    Case TARGET_DWT_P01
+                        Call SubMsg(MSG_COMPLETE_DWT_P01, "")
+                    Case TARGET_DWM_01
+                        Call SubMsg(MSG_COMPLETE_DWM_01, "")
+                    Case TARGET_DWT_B01_E
+                        Call SubMsg(MSG_COMPLETE_DWT_B01_E, "")
+                    Case TARGET_DWT_P01_E
+                        Call SubMsg(MSG_COMPLETE_DWT_P01_E, "")
+                    Case TARGET_ZALMENEX_S02D
+                        Call SubMsg(MSG_COMPLETE_ZALMENEX_S02D, "")
+                    Case TARGET_DWM_02
+                        Call SubMsg(MSG_COMPLETE_DWM_02, "")
+                    Case TARGET_ZALMENEX_S02DN
+                        Call SubMsg(MSG_COMPLETE_ZALMENEX_S02DN, "")
+                    Case TARGET_ZALMENEX_P01DN
+                        Call SubMsg(MSG_COMPLETE_ZALMENEX_P01DN, "")
+                    Case TARGET_DWM_03N
+                        Call SubMsg(MSG_COMPLETE_DWM_03N, "")
                 End Select
                 Exit Sub
             End If

@@ -120,19 +120,6 @@ Module modDefine
     Public Const TARGET_ZALMENEX_P01DN As Short = 12     'ポータブル型デジタルワイヤレスレシーバー
     Public Const TARGET_DWM_03N As Short = 13       'VoP対応ハンドヘルドワイヤレスマイクシステム
 
-    '///////////   Target (Btn_Write_Job)
-    Public Const TGT_INTERSTELLA As Short = 1
-    Public Const TGT_FC_L2S_P01C As Short = 2
-    Public Const TGT_INTERSTELLA2 As Short = 3
-    Public Const TGT_M30A As Short = 4
-    Public Const TGT_eneloop As Short = 5
-    Public Const TGT_STC2B As Short = 6
-    Public Const TGT_and_keypansys As Short = 7
-    Public Const TGT_kejihan As Short = 8
-    Public Const TGT_fmww As Short = 11
-    Public Const TGT_fmrlc As Short = 12
-    Public Const TGT_650Hz As Short = 13
-
     '///////////  複数接続数
     Public Const MAX_PORT_OPEN As Short = 10        'Max Port Open
 
