@@ -346,7 +346,7 @@ Module modDefine
 
     '********************************* Style Flag *********************************
     Public Const STYLE_BLOCKS As Integer = 1
-    Public Const STYLE_CONTINUOUTS As Integer = 2
+    Public Const STYLE_CONTINUOUS As Integer = 2
     Public Const STYLE_MARQUEE As Integer = 3
 
     ''' <summary>
