@@ -19,134 +19,134 @@ Module modMsg
         ' Numbers 110 to 121 report a finished update; 11, 100, 102 and 103 take the unit name
         ' from shtSelectDestination, which must be set first.
         Select Case intMsg
-            Case 110
+            Case MSG_COMPLETE_DWT_B01
                 strMsgText = "Firmware of DWT-B01 was updated to 1.20." & vbCrLf
                 strMsgText = strMsgText & "Please confirm a version from a VERSION menu of DWT-B01."
                 MsgStyle = MsgBoxStyle.Information
-            Case 111
+            Case MSG_COMPLETE_ZALMENEX_S01D
                 strMsgText = "Firmware of ZALMENEX-S01D was updated to 1.12." & vbCrLf
                 strMsgText = strMsgText & "Please confirm a version from a VERSION menu of ZALMENEX-S01D."
                 MsgStyle = MsgBoxStyle.Information
-            Case 112
+            Case MSG_COMPLETE_DWT_P01
                 strMsgText = "Firmware of DWT-P01 was updated to 1.20." & vbCrLf
                 strMsgText = strMsgText & "Please confirm a version from a VERSION menu of DWT-P01."
                 MsgStyle = MsgBoxStyle.Information
-            Case 113
+            Case MSG_COMPLETE_DWM_01
                 strMsgText = "Firmware of DWM-01 was updated to 1.10." & vbCrLf
                 strMsgText = strMsgText & "Please confirm a version from a VERSION menu of DWM-01."
                 MsgStyle = MsgBoxStyle.Information
-            Case 114
+            Case MSG_COMPLETE_DWT_B01_E
                 strMsgText = "Firmware of DWT-B01 was updated to 2.10." & vbCrLf
                 strMsgText = strMsgText & "Please confirm a version from a VERSION menu of DWT-B01."
                 MsgStyle = MsgBoxStyle.Information
-            Case 115
+            Case MSG_COMPLETE_DWT_P01_E
                 strMsgText = "Firmware of DWT-P01 was updated to 2.10." & vbCrLf
                 strMsgText = strMsgText & "Please confirm a version from a VERSION menu of DWT-P01."
                 MsgStyle = MsgBoxStyle.Information
-            Case 116
+            Case MSG_COMPLETE_ZALMENEX_S02D
                 strMsgText = "Firmware of ZALMENEX-S02D was updated to 1.02." & vbCrLf
                 strMsgText = strMsgText & "Please confirm a version from a VERSION menu of ZALMENEX-S02D."
                 MsgStyle = MsgBoxStyle.Information
-            Case 117
+            Case MSG_COMPLETE_DWM_02
                 strMsgText = "Firmware of DWM-02 was updated to 1.01." & vbCrLf
                 strMsgText = strMsgText & "Please confirm a version from a VERSION menu of DWM-02."
                 MsgStyle = MsgBoxStyle.Information
-            ' The 1.18 here must match the Case 11 and Case 103 texts for destination 12.
-            Case 121
+            ' The 1.18 here must match the MSG_VERSION and MSG_VERSION_DETAIL texts for destination 12.
+            Case MSG_COMPLETE_ZALMENEX_P01DN
                 strMsgText = "Firmware of ZALMENEX-P01DN was updated to 1.18." & vbCrLf
                 strMsgText = strMsgText & "Please confirm a version from a VERSION menu of ZALMENEX-P01DN."
                 MsgStyle = MsgBoxStyle.Information
-            Case 11
+            Case MSG_VERSION
                 ' Destinations 5, 6 and 9 to 11 have no text here, which leaves the box empty.
                 Select Case shtSelectDestination
-                    Case 1
+                    Case TARGET_DWT_B01
                         strMsgText = "Version 1.20 Updater for DWT-B01 Version 1.XX unit." & vbCrLf & vbCrLf
                         strMsgText = strMsgText & "                               and" & vbCrLf & vbCrLf
                         strMsgText = strMsgText & "Version 2.10 Updater for DWT-B01 Version 2.XX unit."
-                    Case 2
+                    Case TARGET_ZALMENEX_S01D
                         strMsgText = "ZALMENEX-S01D Version 1.12 Updater"
-                    Case 3
+                    Case TARGET_DWT_P01
                         strMsgText = "Version 1.20 Updater for DWT-P01 Version 1.XX unit." & vbCrLf & vbCrLf
                         strMsgText = strMsgText & "                               and" & vbCrLf & vbCrLf
                         strMsgText = strMsgText & "Version 2.10 Updater for DWT-P01 Version 2.XX unit."
-                    Case 4
+                    Case TARGET_DWM_01
                         strMsgText = "DWM-01 Version 1.10 Updater"
-                    Case 7
+                    Case TARGET_ZALMENEX_S02D
                         strMsgText = "ZALMENEX-S02D Version 1.02 Updater"
-                    Case 8
+                    Case TARGET_DWM_02
                         strMsgText = "DWM-02 Version 1.01 Updater"
-                    Case 12
+                    Case TARGET_ZALMENEX_P01DN
                         strMsgText = "ZALMENEX-P01DN Version 1.18 Updater"
 
                 End Select
 
                 MsgStyle = MsgBoxStyle.OkOnly
 
-            Case 100
+            Case MSG_ERR_CONNECT
                 strMsgText = "Please identify connection between "
                 ' For an unlisted destination the sentence is shown without a unit name.
                 Select Case shtSelectDestination
-                    Case 1
+                    Case TARGET_DWT_B01
                         strMsgText = strMsgText & "DWT-B01"
-                    Case 2
+                    Case TARGET_ZALMENEX_S01D
                         strMsgText = strMsgText & "ZALMENEX-S01D"
-                    Case 3
+                    Case TARGET_DWT_P01
                         strMsgText = strMsgText & "DWT-P01"
-                    Case 4
+                    Case TARGET_DWM_01
                         strMsgText = strMsgText & "DWM-01"
-                    Case 7
+                    Case TARGET_ZALMENEX_S02D
                         strMsgText = strMsgText & "ZALMENEX-S02D"
-                    Case 8
+                    Case TARGET_DWM_02
                         strMsgText = strMsgText & "DWM-02"
-                    Case 12
+                    Case TARGET_ZALMENEX_P01DN
                         strMsgText = strMsgText & "ZALMENEX-P01DN"
                 End Select
                 strMsgText = strMsgText & " and PC." & vbCrLf
                 strMsgText = strMsgText & "Or please install USB driver."
                 MsgStyle = MsgBoxStyle.Critical
-            Case 101
+            Case MSG_ERR_DESTINATION
                 strMsgText = "Unknown destination was detected."
                 MsgStyle = MsgBoxStyle.Critical
-            Case 102
+            Case MSG_ERR_UPDATE
                 strMsgText = "An error occurred during update. After rebooting "
                 Select Case shtSelectDestination
-                    Case 1
+                    Case TARGET_DWT_B01
                         strMsgText = strMsgText & "DWT-B01"
-                    Case 2
+                    Case TARGET_ZALMENEX_S01D
                         strMsgText = strMsgText & "ZALMENEX-S01D"
-                    Case 3
+                    Case TARGET_DWT_P01
                         strMsgText = strMsgText & "DWT-P01"
-                    Case 4
+                    Case TARGET_DWM_01
                         strMsgText = strMsgText & "DWM-01"
-                    Case 7
+                    Case TARGET_ZALMENEX_S02D
                         strMsgText = strMsgText & "ZALMENEX-S02D"
-                    Case 8
+                    Case TARGET_DWM_02
                         strMsgText = strMsgText & "DWM-02"
-                    Case 12
+                    Case TARGET_ZALMENEX_P01DN
                         strMsgText = strMsgText & "ZALMENEX-P01DN"
                 End Select
                 strMsgText = strMsgText & ", please update it again."
                 MsgStyle = MsgBoxStyle.Critical
-            Case 103
+            Case MSG_VERSION_DETAIL
 
                 Select Case shtSelectDestination
-                    Case 1
+                    Case TARGET_DWT_B01
                         strMsgText = "DWT-B01 Version 1.20/2.10 Updater" & vbCrLf & vbCrLf
-                    Case 2
+                    Case TARGET_ZALMENEX_S01D
                         strMsgText = "ZALMENEX-S01D Version 1.12 Updater" & vbCrLf & vbCrLf
-                    Case 3
+                    Case TARGET_DWT_P01
                         strMsgText = "DWT-P01 Version 1.20/2.10 Updater" & vbCrLf & vbCrLf
-                    Case 4
+                    Case TARGET_DWM_01
                         strMsgText = "DWM-01 Version 1.10 Updater" & vbCrLf & vbCrLf
-                    Case 7
+                    Case TARGET_ZALMENEX_S02D
                         strMsgText = "ZALMENEX-S02D Version 1.02 Updater" & vbCrLf & vbCrLf
-                    Case 8
+                    Case TARGET_DWM_02
                         strMsgText = "DWM-02 Version 1.01 Updater" & vbCrLf & vbCrLf
-                    Case 12
+                    Case TARGET_ZALMENEX_P01DN
                         strMsgText = "ZALMENEX-P01DN Version 1.18 Updater" & vbCrLf & vbCrLf
                 End Select
-                strMsgText = strMsgText & "GUI Version: 1.01" & vbCrLf & vbCrLf
-                strMsgText = strMsgText & "Date: 170329A" & vbCrLf & vbCrLf
+                strMsgText = strMsgText & "GUI Version: " & STR_GUI_VERSION & vbCrLf & vbCrLf
+                strMsgText = strMsgText & "Date: " & STR_VER_DATE & vbCrLf & vbCrLf
                 strMsgText = strMsgText & "Destination: " & strSelectDestination & vbCrLf & vbCrLf
                 strMsgText = strMsgText & "COM Port: "
                 ' A Nothing port string compares equal to an empty one in Visual Basic, so both
