@@ -140,11 +140,11 @@ Exit_Function:
         ' Only these five codes are accepted; any other string fails with code 21 before the port
         ' is opened.
         Select Case strText
-            Case "WL" : createType = 21
-            Case "WM" : createType = 22
-            Case "WH" : createType = 23
-            Case "1.2G" : createType = 24
-            Case "JB" : createType = 17 'AWM
+            Case STR_WL : createType = TYPE_CH_PLAN_JWL
+            Case STR_WM : createType = TYPE_CH_PLAN_JWM
+            Case STR_WH : createType = TYPE_CH_PLAN_JWH
+            Case STR_1_2G : createType = TYPE_CH_PLAN_J1_2G
+            Case STR_JB : createType = TYPE_CH_PLAN_JB 'AWM
             Case Else : GoTo Exit_Function
         End Select
 
@@ -285,7 +285,7 @@ Exit_Function:
         On Error GoTo Exit_Function
 
         pErrCode = 28
-        If Not Read_Resource_CPU(tgt, 1) Then GoTo Exit_Function
+        If Not Read_Resource_CPU(tgt, TYPE_RM_CPU) Then GoTo Exit_Function
 
         pErrCode = 20
         If Not PortOpen("38400,N,8,1", 1) Then GoTo Exit_Function
@@ -335,7 +335,7 @@ Exit_Function:
         On Error GoTo Exit_Function
 
         pErrCode = 32
-        If Not Read_Resource_CPU(tgt, 0) Then GoTo Exit_Function
+        If Not Read_Resource_CPU(tgt, TYPE_MAIN_CPU) Then GoTo Exit_Function
 
         pErrCode = 20
         If Not PortOpen("38400,N,8,1", 1) Then GoTo Exit_Function

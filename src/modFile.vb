@@ -55,35 +55,35 @@ Module modFile
 
                 Dim StrRsrc As String
                 Select Case type
-                    Case 21
+                    Case TYPE_CH_PLAN_JWL
 
                         'Channel List
                         'Applied date: 09/18/2013
                         'V2
                         StrRsrc = My.Resources.Resource1.Channel_Plan_WL__V2_130918A
 
-                    Case 22
+                    Case TYPE_CH_PLAN_JWM
 
                         'Channel List
                         'Applied date: 08/20/2013
                         'V2
                         StrRsrc = My.Resources.Resource1.Channel_Plan_WM__V2_130820A
 
-                    Case 23
+                    Case TYPE_CH_PLAN_JWH
 
                         'Channel List
                         'Applied date: 08/20/2013
                         'V2
                         StrRsrc = My.Resources.Resource1.Channel_Plan_WH__V2_130820A
 
-                    Case 24
+                    Case TYPE_CH_PLAN_J1_2G
 
                         'Channel List
                         'Applied date: 09/18/2013
                         'V2
                         StrRsrc = My.Resources.Resource1.Channel_Plan_1_2G__V2_130918A
 
-                    Case 17
+                    Case TYPE_CH_PLAN_JB
 
                         'Channel List
                         'Applied date: 03/21/2013
@@ -92,15 +92,15 @@ Module modFile
 
                     ' Types 18 to 20 have no channel plan and fail the same way as an unknown
                     ' type.
-                    Case 18
+                    Case TYPE_CH_PLAN_J1234B
 
                         GoTo ErrEnd
 
-                    Case 19
+                    Case TYPE_CH_PLAN_J34B
 
                         GoTo ErrEnd
 
-                    Case 20
+                    Case TYPE_CH_PLAN_CN2935
 
                         GoTo ErrEnd
 
@@ -259,11 +259,11 @@ ErrEnd:
 
                 Dim StrRsrc As String
                 Select Case type
-                    Case 0
+                    Case TYPE_MAIN_CPU
                         'Version 1.18
                         StrRsrc = My.Resources.Resource1.ZALMENEX_P01DN_CPU_V1_18_170323A
 
-                    Case 1
+                    Case TYPE_RM_CPU
                         StrRsrc = My.Resources.Resource1.ZALMENEX_S01D_RM_141008A
 
                     Case Else
