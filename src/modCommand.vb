@@ -155,7 +155,7 @@ Exit_Function:
 
         'COMポートの初期化、オープン
         pErrCode = 20
-        If Not PortOpen("38400,N,8,1", 1) Then Exit Function
+        If Not PortOpen(ParityNONE, 1) Then Exit Function
 
         ' Both read buffers get one entry per Eeprom page so readChannelPlan and compareBuffer can
         ' index them alike. buf2 is only filled for types 2, 7 and 11.
@@ -215,7 +215,7 @@ Exit_Function:
         If Not Read_Resource_FPGA() Then GoTo Exit_Function
 
         pErrCode = 20
-        If Not PortOpen("38400,N,8,1", 1) Then GoTo Exit_Function
+        If Not PortOpen(ParityNONE, 1) Then GoTo Exit_Function
 
         pErrCode = 27
         If Not subSendReadFlashType() Then GoTo Exit_Function
@@ -288,7 +288,7 @@ Exit_Function:
         If Not Read_Resource_CPU(tgt, TYPE_RM_CPU) Then GoTo Exit_Function
 
         pErrCode = 20
-        If Not PortOpen("38400,N,8,1", 1) Then GoTo Exit_Function
+        If Not PortOpen(ParityNONE, 1) Then GoTo Exit_Function
 
         pErrCode = 31
         If Not subSendReadFlashTypeForRM() Then GoTo Exit_Function
@@ -338,7 +338,7 @@ Exit_Function:
         If Not Read_Resource_CPU(tgt, TYPE_MAIN_CPU) Then GoTo Exit_Function
 
         pErrCode = 20
-        If Not PortOpen("38400,N,8,1", 1) Then GoTo Exit_Function
+        If Not PortOpen(ParityNONE, 1) Then GoTo Exit_Function
 
         SetProgressBarValue(0)
         PutProgressBarMsg("MAIN CPU Update :" & vbCrLf & "Entring to boot loader mode ...")
@@ -454,7 +454,7 @@ Exit_Function:
         On Error GoTo Exit_Function
 
         pErrCode = 20
-        If Not PortOpen("38400,N,8,1", 1) Then GoTo Exit_Function
+        If Not PortOpen(ParityNONE, 1) Then GoTo Exit_Function
 
         SetProgressBarValue(0)
         PutProgressBarMsg("Now starting  ...")
@@ -1605,7 +1605,7 @@ Exit_Function:
             Loop
 
             'COMポートの初期化、オープン
-            If PortOpen("38400,N,8,1", 1) Then
+            If PortOpen(ParityNONE, 1) Then
                 Exit Do
             End If
 

@@ -101,7 +101,7 @@ Exit_Function:
     Public Function GetDestination(ByVal strCom As String, ByRef anRet() As Integer) As Boolean
         GetDestination = False
         strSelectComPort = strCom
-        If Not PortOpen("38400,N,8,1", 1) Then Exit Function
+        If Not PortOpen(ParityNONE, 1) Then Exit Function
         GetDestination = SubSendReadEepromPage_Address(TargetType, EEP_CH_PLAN_ADR, anRet)
     End Function
 
