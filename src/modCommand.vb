@@ -135,7 +135,7 @@ Exit_Function:
 
         On Error GoTo Exit_Function
 
-        pErrCode = 21
+        pErrCode = MSG_ERR_CH_DEST
 
         ' Only these five codes are accepted; any other string fails with code 21 before the port
         ' is opened.
@@ -149,12 +149,12 @@ Exit_Function:
         End Select
 
         'チャンネルプランデータファイルのオープン
-        pErrCode = 38
+        pErrCode = MSG_ERR_RESOURCE_READ
         If Not Read_Resource_Channel_Plan(tgt, createType) Then Exit Function
 
 
         'COMポートの初期化、オープン
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
         If Not PortOpen(ParityNONE, 1) Then Exit Function
 
         ' Both read buffers get one entry per Eeprom page so readChannelPlan and compareBuffer can
@@ -211,23 +211,23 @@ Exit_Function:
         Dim i As Short
         On Error GoTo Exit_Function
 
-        pErrCode = 24
+        pErrCode = MSG_ERR_FPGA_READ
         If Not Read_Resource_FPGA() Then GoTo Exit_Function
 
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
         If Not PortOpen(ParityNONE, 1) Then GoTo Exit_Function
 
-        pErrCode = 27
+        pErrCode = MSG_ERR_FPGA_READ_FLASHTYPE
         If Not subSendReadFlashType() Then GoTo Exit_Function
 
-        pErrCode = 27
+        pErrCode = MSG_ERR_FPGA_READ_FLASHTYPE
         If Not subFlashTypeProcess() Then GoTo Exit_Function
 
         SetProgressBarValue(0)
         PutProgressBarMsg("FPGA Update :" & vbCrLf & "Erasing old data ...")
 
         'Erase
-        pErrCode = 25
+        pErrCode = MSG_ERR_FPGA_ERASE
         ' Sector count per target: 11 and 12 erase 32 sectors, 9 and 10 erase 8, 13 erases 16. Any
         ' other tgt fails with code 25 before anything is erased.
         Select Case tgt
@@ -241,7 +241,7 @@ Exit_Function:
                 GoTo Exit_Function
         End Select
 
-        pErrCode = 25
+        pErrCode = MSG_ERR_FPGA_ERASE
 
         For i = 0S To sendPages - 1S
             If Not subSendSectorErase(i) Then GoTo Exit_Function
@@ -255,7 +255,7 @@ Exit_Function:
         PutProgressBarMsg("FPGA Update :" & vbCrLf & "Writing new data ...")
 
         'Write
-        pErrCode = 26
+        pErrCode = MSG_ERR_FPGA_WRITE
         ' Pages go from the last FlashRom index down to 0. Progress with UBound 99 at index 49 is
         ' (99-49)/99*100, about 50.5.
         For sendIndex = UBound(FlashRom) To 0 Step -1
@@ -284,23 +284,23 @@ Exit_Function:
 
         On Error GoTo Exit_Function
 
-        pErrCode = 28
+        pErrCode = MSG_ERR_RM_READ
         If Not Read_Resource_CPU(tgt, TYPE_RM_CPU) Then GoTo Exit_Function
 
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
         If Not PortOpen(ParityNONE, 1) Then GoTo Exit_Function
 
-        pErrCode = 31
+        pErrCode = MSG_ERR_RM_READ_FLASHTYPE
         If Not subSendReadFlashTypeForRM() Then GoTo Exit_Function
 
         PutProgressBarMsg("RF REMOTE CPU Update :" & vbCrLf & "Erasing old data ...")
 
-        pErrCode = 29
+        pErrCode = MSG_ERR_RM_ERASE
         If Not subSendBulkEraseForRM() Then GoTo Exit_Function
 
         SetProgressBarValue(0)
         PutProgressBarMsg("RF REMOTE CPU Update :" & vbCrLf & "Writing new data ...")
-        pErrCode = 30
+        pErrCode = MSG_ERR_RM_WRITE
         For sendIndex = UBound(FlashRom) To 0 Step -1
             If Not subSendPageDataForRM(sendIndex) Then GoTo Exit_Function
             SetProgressBarValue((UBound(FlashRom) - sendIndex) / (UBound(FlashRom)) * 100)
@@ -334,16 +334,16 @@ Exit_Function:
 
         On Error GoTo Exit_Function
 
-        pErrCode = 32
+        pErrCode = MSG_ERR_CPU_READ
         If Not Read_Resource_CPU(tgt, TYPE_MAIN_CPU) Then GoTo Exit_Function
 
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
         If Not PortOpen(ParityNONE, 1) Then GoTo Exit_Function
 
         SetProgressBarValue(0)
         PutProgressBarMsg("MAIN CPU Update :" & vbCrLf & "Entring to boot loader mode ...")
 
-        pErrCode = 35
+        pErrCode = MSG_ERR_CPU_BOOT1
         bootLoaderMode = 8
         If Not subSendEnterBootLoaderForMainCpu(bootLoaderMode) Then GoTo Exit_Function
 
@@ -351,13 +351,13 @@ Exit_Function:
         ' 5 s.
         PortClose()
 
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
         If Not waitComPort() Then GoTo Exit_Function
 
         SetProgressBarValue(0)
         PutProgressBarMsg("MAIN CPU Update :" & vbCrLf & "Erasing old data ...")
 
-        pErrCode = 39
+        pErrCode = MSG_ERR_CPU_ERASE
         '成功するまで繰り返し
         For sendIndex = 0 To 479
             ret = subErasePageDataForMainCpu(sendIndex)
@@ -389,7 +389,7 @@ Exit_Function:
         PutProgressBarMsg("MAIN CPU Update :" & vbCrLf & "Writing new data ...")
         'Write
 
-        pErrCode = 34
+        pErrCode = MSG_ERR_CPU_WRITE
         For sendIndex = UBound(FlashRom) To 0 Step -1
             If Not subSendPageDataForMainCpu(sendIndex) Then GoTo Exit_Function
             SetProgressBarValue((UBound(FlashRom) - sendIndex) / (UBound(FlashRom)) * 100)
@@ -399,7 +399,7 @@ Exit_Function:
         PutProgressBarMsg("MAIN CPU Update :" & vbCrLf & "Reading data ...")
         'Read
 
-        pErrCode = 37
+        pErrCode = MSG_ERR_CPU_READ_FLASH
         ' Read back in the same descending order; each read fills ReadFlashRom(pageNo).data from
         ' the reply.
         For pageNo = UBound(ReadFlashRom) To 0 Step -1 'RXにdataが入っている
@@ -408,7 +408,7 @@ Exit_Function:
             SetProgressBarValue((UBound(ReadFlashRom) - pageNo) / (UBound(ReadFlashRom)) * 100)
         Next
 
-        pErrCode = 33
+        pErrCode = MSG_ERR_CPU_VERIFY
         ' The compare is index for index and uses FlashRom(0)'s data length for every page, so
         ' ReadFlashRom must hold the same pages in the same order. A shorter ReadFlashRom raises
         ' an error that lands in Exit_Function with code 33.
@@ -423,14 +423,14 @@ Exit_Function:
         SetProgressBarValue(0)
         PutProgressBarMsg("Now starting  ...")
 
-        pErrCode = 36
+        pErrCode = MSG_ERR_CPU_BOOT2
         ' Run mode is only requested after the readback matched in full.
         bootLoaderMode = 9
         If Not subSendEnterBootLoaderForMainCpu(bootLoaderMode) Then GoTo Exit_Function
 
         PortClose()
 
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
         If Not waitComPort() Then GoTo Exit_Function
 
         ' waitComPort leaves the port open on success, so it is closed here before returning.
@@ -453,22 +453,22 @@ Exit_Function:
         Dim bootLoaderMode As Short
         On Error GoTo Exit_Function
 
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
         If Not PortOpen(ParityNONE, 1) Then GoTo Exit_Function
 
         SetProgressBarValue(0)
         PutProgressBarMsg("Now starting  ...")
 
-        pErrCode = 35
+        pErrCode = MSG_ERR_CPU_BOOT1
         bootLoaderMode = 8
         If Not subSendEnterBootLoaderForMainCpu(bootLoaderMode) Then GoTo Exit_Function
 
         PortClose()
 
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
         If Not waitComPort() Then GoTo Exit_Function
 
-        pErrCode = 36
+        pErrCode = MSG_ERR_CPU_BOOT2
         bootLoaderMode = 9
         If Not subSendEnterBootLoaderForMainCpu(bootLoaderMode) Then GoTo Exit_Function
 
@@ -1074,18 +1074,18 @@ Exit_Function:
             Case 1, 3, 4, 5, 6, 8, 12
                 Target = 4
                 For cnt = UBound(Eeprom) To 0 Step -1
-                    pErrCode = 23
+                    pErrCode = MSG_ERR_CH_WRITE
                     If Not subSendWritePageDataForChannelPlan(cnt) Then GoTo Exit_Function
                     SetProgressBarValue((UBound(Eeprom) - cnt) / (UBound(Eeprom)) * 100)
                 Next
             Case 2, 7, 11
                 For cnt = UBound(Eeprom) To 0 Step -1
                     Target = 5
-                    pErrCode = 23
+                    pErrCode = MSG_ERR_CH_WRITE
                     If Not subSendWritePageDataForChannelPlan(cnt) Then GoTo Exit_Function
 
                     Target = 6
-                    pErrCode = 23
+                    pErrCode = MSG_ERR_CH_WRITE
                     If Not subSendWritePageDataForChannelPlan(cnt) Then GoTo Exit_Function
 
                     SetProgressBarValue((UBound(Eeprom) - cnt) / (UBound(Eeprom)) * 100)
@@ -1166,7 +1166,7 @@ Exit_Function:
             Case 1, 3, 4, 5, 6, 8, 12
                 Target = 4
                 For cnt = 0 To UBound(Eeprom)
-                    pErrCode = 22
+                    pErrCode = MSG_ERR_CH_READ
                     If Not subSendReadPageDataForChannelPlan(cnt, pReadEep1) Then GoTo Exit_Function
                     SetProgressBarValue(cnt / (UBound(Eeprom)) * 100)
                 Next
@@ -1174,11 +1174,11 @@ Exit_Function:
             Case 2, 7, 11
                 For cnt = 0 To UBound(Eeprom)
                     Target = 5
-                    pErrCode = 22
+                    pErrCode = MSG_ERR_CH_READ
                     If Not subSendReadPageDataForChannelPlan(cnt, pReadEep1) Then GoTo Exit_Function
 
                     Target = 6
-                    pErrCode = 22
+                    pErrCode = MSG_ERR_CH_READ
                     If Not subSendReadPageDataForChannelPlan(cnt, pReadEep2) Then GoTo Exit_Function
 
                     SetProgressBarValue(cnt / (UBound(Eeprom)) * 100)
