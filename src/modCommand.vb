@@ -344,7 +344,7 @@ Exit_Function:
         PutProgressBarMsg("MAIN CPU Update :" & vbCrLf & "Entring to boot loader mode ...")
 
         pErrCode = MSG_ERR_CPU_BOOT1
-        bootLoaderMode = 8
+        bootLoaderMode = ENTER_BOOT_LOADER
         If Not subSendEnterBootLoaderForMainCpu(bootLoaderMode) Then GoTo Exit_Function
 
         ' The port is closed after the mode change and reopened by waitComPort, which first waits
@@ -359,7 +359,7 @@ Exit_Function:
 
         pErrCode = MSG_ERR_CPU_ERASE
         '成功するまで繰り返し
-        For sendIndex = 0 To 479
+        For sendIndex = 0 To MAIN_CPU_APL_SIZE_MAX - 1
             ret = subErasePageDataForMainCpu(sendIndex)
 
             Select Case ret
@@ -382,7 +382,7 @@ Exit_Function:
                     GoTo Exit_Function
 
             End Select
-            SetProgressBarValue((sendIndex / 479 * 100))
+            SetProgressBarValue((sendIndex / (MAIN_CPU_APL_SIZE_MAX - 1) * 100))
 
         Next 'ページ分ぐるぐる
         SetProgressBarValue(0)
@@ -425,7 +425,7 @@ Exit_Function:
 
         pErrCode = MSG_ERR_CPU_BOOT2
         ' Run mode is only requested after the readback matched in full.
-        bootLoaderMode = 9
+        bootLoaderMode = ENTER_APPLY
         If Not subSendEnterBootLoaderForMainCpu(bootLoaderMode) Then GoTo Exit_Function
 
         PortClose()
@@ -460,7 +460,7 @@ Exit_Function:
         PutProgressBarMsg("Now starting  ...")
 
         pErrCode = MSG_ERR_CPU_BOOT1
-        bootLoaderMode = 8
+        bootLoaderMode = ENTER_BOOT_LOADER
         If Not subSendEnterBootLoaderForMainCpu(bootLoaderMode) Then GoTo Exit_Function
 
         PortClose()
@@ -469,7 +469,7 @@ Exit_Function:
         If Not waitComPort() Then GoTo Exit_Function
 
         pErrCode = MSG_ERR_CPU_BOOT2
-        bootLoaderMode = 9
+        bootLoaderMode = ENTER_APPLY
         If Not subSendEnterBootLoaderForMainCpu(bootLoaderMode) Then GoTo Exit_Function
 
         PortClose()
@@ -505,7 +505,7 @@ Exit_Function:
 
         On Error GoTo Exit_Function
 
-        While retryCount < 10
+        While retryCount < MAX_SEND_RETRY
 
             Application.DoEvents()
 
@@ -1447,7 +1447,7 @@ Exit_Function:
 
         Dim loopCounter As Integer
 
-        Do Until loopCounter = 10
+        Do Until loopCounter = MAX_SEND_RETRY
             subErasePageDataForMainCpu = fncSendBinary_erasePage(txAry)
             Select Case subErasePageDataForMainCpu
                 Case E_RCV.ACK
@@ -1531,9 +1531,9 @@ Exit_Function:
         txAry(2) = &H2S
         txAry(3) = &H5S
         Select Case Mode
-            Case 8
+            Case ENTER_BOOT_LOADER
                 txAry(4) = 12 ' TM_BOOTLOADER_MODE
-            Case 9
+            Case ENTER_APPLY
                 txAry(4) = &HBS ' TM_RUN_MODE
         End Select
 
