@@ -29,9 +29,9 @@ Module modCommand
 
         Select Case type
             Case 1, 3, 4, 5, 6, 8, 12 'DP-DN54DL RMINF  DP-DNxxx RRU INF,DP-P01DNxxAL,DP-P01DN44AWL,DP-P01DN40AWL
-                txAry(4) = &H9S
+                txAry(4) = CMD_TX_READ_EEPROM_PAGE
             Case 2, 7, 11 'DP-DNxxx LNA INF,DP-P01DN40AWLA,DP-P01DN44AWLA
-                txAry(4) = &H1DS
+                txAry(4) = CMD_RX1_READ_EEPROM_PAGE
             Case Else
                 bRet = False
                 GoTo Exit_Function
@@ -89,9 +89,9 @@ Exit_Function:
 
         Select Case type
             Case 1, 3, 4, 5, 6, 8, 12 'DP-DN54DL RMINF  DP-DNxxx RRU INF,DP-P01DNxxAL,DP-P01DN44AWL,DP-P01DN40AWL
-                txAry(4) = &H9S
+                txAry(4) = CMD_TX_READ_EEPROM_PAGE
             Case 2, 7, 11 'DP-DNxxx LNA INF,DP-P01DN40AWLA,DP-P01DN44AWLA
-                txAry(4) = &H1DS
+                txAry(4) = CMD_RX1_READ_EEPROM_PAGE
             Case Else
                 bRet = False
                 GoTo Exit_Function
@@ -1072,7 +1072,7 @@ Exit_Function:
 
         Select Case tgt
             Case 1, 3, 4, 5, 6, 8, 12
-                Target = 4
+                Target = CHANNEL_PLAN
                 For cnt = UBound(Eeprom) To 0 Step -1
                     pErrCode = MSG_ERR_CH_WRITE
                     If Not subSendWritePageDataForChannelPlan(cnt) Then GoTo Exit_Function
@@ -1080,11 +1080,11 @@ Exit_Function:
                 Next
             Case 2, 7, 11
                 For cnt = UBound(Eeprom) To 0 Step -1
-                    Target = 5
+                    Target = CHANNEL_PLAN_RX1
                     pErrCode = MSG_ERR_CH_WRITE
                     If Not subSendWritePageDataForChannelPlan(cnt) Then GoTo Exit_Function
 
-                    Target = 6
+                    Target = CHANNEL_PLAN_RX2
                     pErrCode = MSG_ERR_CH_WRITE
                     If Not subSendWritePageDataForChannelPlan(cnt) Then GoTo Exit_Function
 
@@ -1121,11 +1121,11 @@ Exit_Function:
         txAry(2) = &H24S
         txAry(3) = &H3S
         Select Case Target
-            Case 4 '&HAS  'DP-P01DNxxAL
+            Case CHANNEL_PLAN '&HAS  'DP-P01DNxxAL
                 txAry(4) = &HAS
-            Case 5 '&H1ES  'DP-DNxxx LNA INF
+            Case CHANNEL_PLAN_RX1 '&H1ES  'DP-DNxxx LNA INF
                 txAry(4) = &H1ES
-            Case 6 '&H20S  'DP-DNxxx LNA INF
+            Case CHANNEL_PLAN_RX2 '&H20S  'DP-DNxxx LNA INF
                 txAry(4) = &H20S
         End Select
 
@@ -1164,7 +1164,7 @@ Exit_Function:
         On Error GoTo Exit_Function
         Select Case tgt
             Case 1, 3, 4, 5, 6, 8, 12
-                Target = 4
+                Target = CHANNEL_PLAN
                 For cnt = 0 To UBound(Eeprom)
                     pErrCode = MSG_ERR_CH_READ
                     If Not subSendReadPageDataForChannelPlan(cnt, pReadEep1) Then GoTo Exit_Function
@@ -1173,11 +1173,11 @@ Exit_Function:
 
             Case 2, 7, 11
                 For cnt = 0 To UBound(Eeprom)
-                    Target = 5
+                    Target = CHANNEL_PLAN_RX1
                     pErrCode = MSG_ERR_CH_READ
                     If Not subSendReadPageDataForChannelPlan(cnt, pReadEep1) Then GoTo Exit_Function
 
-                    Target = 6
+                    Target = CHANNEL_PLAN_RX2
                     pErrCode = MSG_ERR_CH_READ
                     If Not subSendReadPageDataForChannelPlan(cnt, pReadEep2) Then GoTo Exit_Function
 
@@ -1209,7 +1209,7 @@ Exit_Function:
 
         ' The read address is computed, not taken from Eeprom: 32 bytes per page from &H200, e.g.
         ' index 3 gives &H260.
-        adrs = &H200S + index * 32
+        adrs = EEP_CH_PLAN_ADR + index * 32
 
         txAry(0) = &H2S
         txAry(1) = &H0S
@@ -1217,11 +1217,11 @@ Exit_Function:
         txAry(3) = &H3S
 
         Select Case Target  'Now target
-            Case 4 'DP-P01DNxxAL
-                txAry(4) = &H9S
-            Case 5 'DP-DNxxx LNA INF
-                txAry(4) = &H1DS
-            Case 6 'DP-DNxxx LNA INF
+            Case CHANNEL_PLAN 'DP-P01DNxxAL
+                txAry(4) = CMD_TX_READ_EEPROM_PAGE
+            Case CHANNEL_PLAN_RX1 'DP-DNxxx LNA INF
+                txAry(4) = CMD_RX1_READ_EEPROM_PAGE
+            Case CHANNEL_PLAN_RX2 'DP-DNxxx LNA INF
                 txAry(4) = &H1FS
         End Select
 
