@@ -828,20 +828,20 @@ Exit_Function:
 
         '送信したパラメータを返すこと
         '　'read flash type is read data @3 flash type @4
-        FlashType = 0S
-        If RxBuffer(4) = &H20S Then
-            If RxBuffer(5) = &HBAS Then '☆   2006-02-17
-                FlashType = 3S
-            ElseIf RxBuffer(5) = &H20S Then '☆
+        FlashType = FLASH_TYPE_UNKNOWN
+        If RxBuffer(4) = FLASH_M_ID_ALTERA Then
+            If RxBuffer(5) = FLASH_MEM_TYPE_EPCQ Then '☆   2006-02-17
+                FlashType = FLASH_ALTERA_EPCQ
+            ElseIf RxBuffer(5) = FLASH_MEM_TYPE_EPCS Then '☆
                 FlashType = &H20S
             Else
-                FlashType = 0S
+                FlashType = FLASH_TYPE_UNKNOWN
             End If
-        ElseIf RxBuffer(4) = &HEFS Then
-            If RxBuffer(5) = &HBAS Then
-                FlashType = 4S
+        ElseIf RxBuffer(4) = FLASH_M_ID_WINBOND Then
+            If RxBuffer(5) = FLASH_MEM_TYPE_WINBOND Then
+                FlashType = FLASH_ALTERA_WINBOND
             Else
-                FlashType = 0S
+                FlashType = FLASH_TYPE_UNKNOWN
             End If
         End If
 
@@ -865,11 +865,11 @@ Exit_Function:
         ret = False
 
         Select Case FlashType
-            Case 3S
+            Case FLASH_ALTERA_EPCQ
                 If Not subSendReadEpcqNVR() Then
                     ret = False
                 Else
-                    If NVR_Value = &HEF8F Then
+                    If NVR_Value = NVR_EPCQ_X1 Then
                         ret = True
                     Else
                         If subSendWriteEpcqNVR() Then
