@@ -15,10 +15,8 @@ Module modCommand
         Dim txAry(6) As Byte
         Dim bRet As Boolean
         Dim i As Integer
-        Dim buff() As Byte
 
         bRet = True
-        ReDim buff(2)
 
         ' Bytes 1 and 2 (00 04) are the big-endian count of the bytes after byte 2, here bytes 3
         ' to 6.
@@ -39,10 +37,8 @@ Module modCommand
 
         ' srcAdr goes high byte first; e.g. &H0260 gives 02, 60. CByte raises an error outside 0
         ' to 65535, and with no On Error here that error reaches the caller.
-        buff(0) = CByte(srcAdr \ 256)
-        buff(1) = CByte(srcAdr Mod 256)
-        txAry(5) = buff(0)
-        txAry(6) = buff(1)
+        txAry(5) = CByte(srcAdr \ 256)
+        txAry(6) = CByte(srcAdr Mod 256)
 
         clearRxBuffer()
         RxReceivedIndex = 0
@@ -77,10 +73,8 @@ Exit_Function:
 
         Dim txAry(6) As Byte
         Dim bRet As Boolean
-        Dim buff() As Byte
 
         bRet = True
-        ReDim buff(2)
 
         txAry(0) = &H2S
         txAry(1) = &H0S
@@ -97,11 +91,8 @@ Exit_Function:
                 GoTo Exit_Function
         End Select
 
-        buff(0) = CByte(srcAdr \ 256)
-        buff(1) = CByte(srcAdr Mod 256)
-
-        txAry(5) = buff(0)
-        txAry(6) = buff(1)
+        txAry(5) = CByte(srcAdr \ 256)
+        txAry(6) = CByte(srcAdr Mod 256)
 
         clearRxBuffer()
         RxReceivedIndex = 0
@@ -583,7 +574,6 @@ Exit_Function:
                     Continue While
             End Select
         End While '01に戻ってもう一度
-        GoTo Exit_Function
 
 Exit_Function:
         fncSendBinary = ret
@@ -798,7 +788,7 @@ Exit_Function:
             End If
         Next
 
-        fncChangeMsbLsb = CByte(ret)
+        fncChangeMsbLsb = ret
     End Function
 
     ''' <summary>
@@ -915,7 +905,7 @@ Exit_Function:
             subSendReadEpcqNVR = False
             Exit Function
         Else
-            NVR_Value = CUShort(RxBuffer(4)) << 8 Or CUShort(RxBuffer(5)) << 0
+            NVR_Value = CUShort(RxBuffer(4)) << 8 Or RxBuffer(5)
         End If
         subSendReadEpcqNVR = True
         Exit Function
