@@ -1402,11 +1402,11 @@ Exit_Function:
     End Function
 
     ''' <summary>
-    ''' pageTopAdr is a page number sent as byte address pageTopAdr*256; e.g. page 3 gives "000300".
+    ''' Erases page pageNo, sent as byte address pageNo*256; e.g. page 3 gives "000300".
     ''' Up to 10 tries on NG or TIMEOUT; ACK or NAK stops at once. The port is closed only when
     ''' every try failed.
     ''' </summary>
-    Private Function subErasePageDataForMainCpu(ByVal pageTopAdr As Integer) As E_RCV
+    Private Function subErasePageDataForMainCpu(ByVal pageNo As Integer) As E_RCV
         Dim txAry(7) As Byte
         Dim i As Integer
         Dim tempaddr As String
@@ -1422,7 +1422,7 @@ Exit_Function:
         txAry(4) = &H1S
 
         tempaddr = "000000"
-        tempaddr = Left$(tempaddr, Len("000000") - Len(Hex$(pageTopAdr * 256))) & Hex$(pageTopAdr * 256)
+        tempaddr = Left$(tempaddr, Len("000000") - Len(Hex$(pageNo * 256))) & Hex$(pageNo * 256)
 
         txAry(5) = CByte(Val("&H" + Mid$(tempaddr, 1, 2) + "&"))
         txAry(6) = CByte(Val("&H" + Mid$(tempaddr, 3, 2) + "&"))
@@ -1464,10 +1464,10 @@ Exit_Function:
     End Function
 
     ''' <summary>
-    ''' Reads the page at pageTopAdr*256 into pErasePage(0 to 255), which must hold at least 256
+    ''' Reads the page at pageNo*256 into pErasePage(0 to 255), which must hold at least 256
     ''' bytes.
     ''' </summary>
-    Private Function subReadPageDataForMainCpu_ErasePage(ByVal pageTopAdr As Integer, ByRef pErasePage() As Byte) As Boolean
+    Private Function subReadPageDataForMainCpu_ErasePage(ByVal pageNo As Integer, ByRef pErasePage() As Byte) As Boolean
         Dim txAry(7) As Byte
         Dim i As Integer
         Dim tempaddr As String
@@ -1481,7 +1481,7 @@ Exit_Function:
         txAry(4) = &H4S
 
         tempaddr = "000000"
-        tempaddr = Left$(tempaddr, Len("000000") - Len(Hex$(pageTopAdr * 256))) & Hex$(pageTopAdr * 256)
+        tempaddr = Left$(tempaddr, Len("000000") - Len(Hex$(pageNo * 256))) & Hex$(pageNo * 256)
 
         txAry(5) = CByte(Val("&H" + Mid$(tempaddr, 1, 2) + "&"))
         txAry(6) = CByte(Val("&H" + Mid$(tempaddr, 3, 2) + "&"))
