@@ -432,7 +432,7 @@ Module modDefine
     Public RxReceivedIndex As Integer
 
     ''' <summary>
-    ''' These are the two values ComStatus is set to.
+    ''' The two results of fncSendBinary: 0 when the unit acknowledged, 1 when every try failed.
     ''' </summary>
     Public Const RCV_ACK As Short = 0
     Public Const RCV_FAIL As Short = 1
